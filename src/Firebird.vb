@@ -201,7 +201,7 @@ Public Class Firebird
     ''' </summary>
     Public Function ExecuteNonQuery(ByVal SqlCommand As String, ByVal Transaction As FbTransaction) As Boolean
         Using myConnection = GetConnection()
-            Return ExecuteNonQueryWithConnection(SqlCommand, myConnection, TransactionMode.ExternalTransaction, Transaction)
+            Return ExecuteNonQueryWithConnection(SqlCommand, Transaction.Connection, TransactionMode.ExternalTransaction, Transaction)
         End Using
     End Function
 

@@ -433,7 +433,7 @@ Public Class MSSQLServer
     Public Function GetDatatable(SqlCommand As String, Transaction As SqlTransaction,
                                  Optional Timeout As Integer = TIMEOUT_DEFAULT) As DataTable
         Using conn = GetSQLConnection()
-            Return GetDatatableWithConnectionObject(SqlCommand, conn, TransactionMode.ExternalTransaction,
+            Return GetDatatableWithConnectionObject(SqlCommand, If(Transaction IsNot Nothing AndAlso Transaction.Connection IsNot Nothing, Transaction.Connection, conn), TransactionMode.ExternalTransaction,
                                                     Transaction, Timeout)
         End Using
     End Function
@@ -624,7 +624,7 @@ Public Class MSSQLServer
     Public Function GetScalarValue(SQLCommand As String, Transaction As SqlTransaction,
                                    Optional Timeout As Integer = TIMEOUT_DEFAULT) As Object
         Using conn = GetSQLConnection()
-            Return GetScalarValueWithConnectionObject(SQLCommand, conn, TransactionMode.ExternalTransaction,
+            Return GetScalarValueWithConnectionObject(SQLCommand, If(Transaction IsNot Nothing AndAlso Transaction.Connection IsNot Nothing, Transaction.Connection, conn), TransactionMode.ExternalTransaction,
                                                       Transaction, Timeout)
         End Using
     End Function

@@ -27,8 +27,9 @@ Public Class TableCache
     Return Result
   End Function
 
-  Private Function SaveTable()
+  Public Function SaveTable(SQLCommand As String, Table As DataTable)
     Dim Result = Nothing
+    Items(SQLCommand.ToUpper) = Table
     Return Result
   End Function
 
