@@ -137,4 +137,16 @@ Public Class MSSQLServerTests
         Assert.Equal(6, Common.GetScalarValue("SELECT ID FROM ITEMS WHERE NAME = 'melon'"))
         Assert.Equal(1, Common.GetDatatable("SELECT * FROM ITEMS").Rows.Count)
     End Sub
+
+    <Fact>
+    Public Sub StoredProcedureGivesItsOutputParameter()
+        Assert.True(Database.ExecuteNonQuery("CREATE SCHEMA IF NOT EXISTS dbo; CREATE OR REPLACE FUNCTION dbo.GetNextId(Seed INTEGER, OUT NextId INTEGER) AS 'SELECT Seed + 1' LANGUAGE sql"))
+        Dim Command As New SqlCommand("dbo.GetNextId")
+        Command.Parameters.AddWithValue("@Seed", 41)
+        Command.Parameters.Add("@NextId", SqlDbType.Int)
+        Assert.Equal(Of Object)(42, Database.GetScalarValue(Command, "@NextId"))
+        Command.Parameters("@Seed").Value = 9
+        Assert.Equal(Of Object)(10, Database.GetScalarValue(Command, "@NextId", 5))
+        Assert.Null(Database.GetScalarValue(Command, "@NoSuchParameter"))
+    End Sub
 End Class

@@ -378,9 +378,9 @@ Public Class TdsSession
         End Try
     End Sub
 
-    Private Shared Function ReadInteger(Data As Byte(), Position As Integer, Length As Integer) As Long
+    Private Shared Function ReadInteger(Data As Byte(), Position As Integer, Length As Integer) As Object
         Select Case Length
-            Case 1 : Return Data(Position)
+            Case 1 : Return CShort(Data(Position))
             Case 2 : Return BitConverter.ToInt16(Data, Position)
             Case 4 : Return BitConverter.ToInt32(Data, Position)
             Case Else : Return BitConverter.ToInt64(Data, Position)
