@@ -11,7 +11,7 @@ Namespace Logging
     Public Class LogConfig
         Public Sub New()
             Dim Config As New LoggingConfiguration()
-            Config.AddRuleForAllLevels(New ConsoleTarget("console"))
+            Config.AddRule(NLog.LogLevel.Info, NLog.LogLevel.Fatal, New ConsoleTarget("console"))
             NLog.LogManager.Configuration = Config
         End Sub
 
