@@ -40,6 +40,7 @@ Public Class FirebirdTests
         Assert.True(Database._DBInitialized)
         Dim Builder As New FbConnectionStringBuilder(Database.ConnectionString)
         Assert.Equal(FirebirdDatabaseFixture.DatabasePath, Builder.Database)
+        Assert.Equal(FirebirdDatabaseFixture.DataSource, Builder.DataSource)
         Assert.Equal(FirebirdDatabaseFixture.User, Builder.UserID)
         Assert.Equal("ITEMS.FDB", Database.DatabaseName)
 
