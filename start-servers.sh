@@ -24,7 +24,10 @@ done
 sed -i 's/^#\?RemoteBindAddress =.*$/RemoteBindAddress = localhost/' /etc/firebird/3.0/firebird.conf
 mkdir -p /run/firebird3.0 /tmp/selvirex-firebird
 chown firebird:firebird /run/firebird3.0 /tmp/selvirex-firebird
-pgrep -x fbguard >/dev/null || su firebird -s /bin/sh -c "/usr/sbin/fbguard -daemon -forever"
+if ! (echo > /dev/tcp/127.0.0.1/3050) 2>/dev/null; then
+  pkill -x fbguard && while pgrep -x fbguard >/dev/null; do sleep 0.2; done
+  su firebird -s /bin/sh -c "/usr/sbin/fbguard -daemon -forever"
+fi
 set -a; . /etc/firebird/3.0/SYSDBA.password; set +a
 for attempt in $(seq 50); do (echo > /dev/tcp/127.0.0.1/3050) 2>/dev/null && break; sleep 0.2; done
 
