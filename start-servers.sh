@@ -13,7 +13,11 @@ if [ -n "$missing" ]; then apt-get update -qq && apt-get install -y -qq $missing
 # PostgreSQL, with the role and database the tests log in with
 pgversion=$(ls /usr/lib/postgresql | sort -n | tail -1)
 pg_conftool "$pgversion" main set listen_addresses localhost
-pg_ctlcluster "$pgversion" main status >/dev/null 2>&1 || pg_ctlcluster "$pgversion" main start
+if ! (echo > /dev/tcp/127.0.0.1/5432) 2>/dev/null; then
+  # a server that was killed leaves its pid file behind
+  rm -f "/var/lib/postgresql/$pgversion/main/postmaster.pid"
+  pg_ctlcluster "$pgversion" main start
+fi
 psql_admin() { su postgres -c "psql -v ON_ERROR_STOP=1 -qtAc \"$1\""; }
 [ "$(psql_admin "SELECT 1 FROM pg_roles WHERE rolname = 'selvirex'")" = 1 ] || psql_admin "CREATE ROLE selvirex LOGIN PASSWORD 'selvirex'"
 for database in selvirex selvirex_other; do
@@ -25,7 +29,7 @@ sed -i 's/^#\?RemoteBindAddress =.*$/RemoteBindAddress = localhost/' /etc/firebi
 mkdir -p /run/firebird3.0 /tmp/selvirex-firebird
 chown firebird:firebird /run/firebird3.0 /tmp/selvirex-firebird
 if ! (echo > /dev/tcp/127.0.0.1/3050) 2>/dev/null; then
-  pkill -x fbguard && while pgrep -x fbguard >/dev/null; do sleep 0.2; done
+  pkill -x fbguard && for attempt in $(seq 25); do pgrep -x fbguard >/dev/null || break; sleep 0.2; done
   su firebird -s /bin/sh -c "/usr/sbin/fbguard -daemon -forever"
 fi
 set -a; . /etc/firebird/3.0/SYSDBA.password; set +a
