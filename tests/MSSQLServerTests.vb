@@ -14,7 +14,7 @@ Public Class MSSQLServerTests
 
     Public Sub New()
         Database = New MSSQLServer(New LogConfig(), ConnectionString)
-        Assert.True(Database.ExecuteNonQuery("DROP TABLE IF EXISTS ITEMS; CREATE TABLE ITEMS (ID INTEGER, NAME VARCHAR(50), PRICE NUMERIC(10,2))"))
+        Assert.True(Database.ExecuteNonQuery("DROP TABLE IF EXISTS ITEMS; CREATE TABLE ITEMS (ID INTEGER, NAME VARCHAR(50), PRICE NUMERIC(14,2))"))
     End Sub
 
     Private Function CountOf(Name As String) As Long
@@ -30,13 +30,13 @@ Public Class MSSQLServerTests
 
     <Fact>
     Public Sub GetDatatableGivesTheRowsAndRethrowsABadQuery()
-        Database.ExecuteNonQuery("INSERT INTO ITEMS VALUES (1, 'apple', 1.25), (2, NULL, NULL)")
+        Database.ExecuteNonQuery("INSERT INTO ITEMS VALUES (1, 'apple', 3000000000.25), (2, NULL, NULL)")
         Dim Table = Database.GetDatatable("SELECT ID, NAME, PRICE FROM ITEMS ORDER BY ID")
         Assert.Equal("DDRESULT", Table.TableName)
         Assert.Equal(2, Table.Rows.Count)
         Assert.Equal(Of Object)(1, Table.Rows(0)("ID"))
         Assert.Equal(Of Object)("apple", Table.Rows(0)("NAME"))
-        Assert.Equal(Of Object)(1.25D, Table.Rows(0)("PRICE"))
+        Assert.Equal(Of Object)(3000000000.25D, Table.Rows(0)("PRICE"))
         Assert.Equal(Of Object)(DBNull.Value, Table.Rows(1)("NAME"))
         Assert.Equal(2, Database.GetDatatable("SELECT * FROM ITEMS", 5).Rows.Count)
         Assert.ThrowsAny(Of SqlException)(Function() Database.GetDatatable("SELECT * FROM NO_SUCH_TABLE"))

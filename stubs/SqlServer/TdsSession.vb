@@ -252,10 +252,13 @@ Public Class TdsSession
     End Function
 
     Private Sub Execute(Text As String)
-        Using Command = NewCommand(Text)
-            Command.ExecuteNonQuery()
-        End Using
-        _CurrentCommand = Nothing
+        Try
+            Using Command = NewCommand(Text)
+                Command.ExecuteNonQuery()
+            End Using
+        Finally
+            _CurrentCommand = Nothing
+        End Try
     End Sub
 
     Private Sub RunBatch(Text As String, Writer As BinaryWriter)
@@ -499,7 +502,7 @@ Public Class TdsSession
         End If
         Dim Number = CDec(Value)
         Dim Bits = Decimal.GetBits(Number)
-        Dim Mantissa = (New BigInteger(CUInt(Bits(2))) << 64) Or (New BigInteger(CUInt(Bits(1))) << 32) Or New BigInteger(CUInt(Bits(0)))
+        Dim Mantissa = (New BigInteger(Bits(2) And &HFFFFFFFFL) << 64) Or (New BigInteger(Bits(1) And &HFFFFFFFFL) << 32) Or New BigInteger(Bits(0) And &HFFFFFFFFL)
         Dim Digits = Mantissa * BigInteger.Pow(10, Scale - Number.Scale)
         Dim Bytes(15) As Byte
         Digits.ToByteArray(isUnsigned:=True).CopyTo(Bytes, 0)
