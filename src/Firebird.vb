@@ -235,7 +235,7 @@ Public Class Firebird
         Dim Conn = GetConnection()
         ' WithTransaction, so this read runs in its own transaction and commits it.
         Dim myScalar = GetScalarValueWithConnection(SqlQuery, Conn, TransactionMode.WithTransaction)
-        Conn.Close()
+        If Not IsNothing(Conn) Then Conn.Close()
         Return myScalar
     End Function
 
@@ -279,8 +279,8 @@ Public Class Firebird
     Public Function GetDatatable(ByVal SqlQuery As String, Optional ByVal TransactionMode As TransactionMode = TransactionMode.NoTransaction, Optional ByVal Transaction As FbTransaction = Nothing) As DataTable
         Try
             Dim Conn = GetConnection()
-            Dim myDataTable = GetDatatableWithConnection(SqlQuery, Conn, TransactionMode, Transaction)
-            Conn.Close()
+            Dim myDataTable = GetDatatableWithConnection(SqlQuery, If(Transaction IsNot Nothing AndAlso Transaction.Connection IsNot Nothing, Transaction.Connection, Conn), TransactionMode, Transaction)
+            If Not IsNothing(Conn) Then Conn.Close()
             Return myDataTable
         Catch ex As Exception
             _Logger.Error(ex)

@@ -86,7 +86,7 @@ Public Class ODBC
         ' The affected-row count becomes the Boolean result. 3 rows gives True; 0 rows, or Nothing
         ' for a missing connection, gives False.
         Dim retval = ExecuteNonQueryWithConnection(SqlCommand, Conn)
-        Conn.Close()
+        If Conn IsNot Nothing Then Conn.Close()
         Return retval
     End Function
 
@@ -111,7 +111,7 @@ Public Class ODBC
     Public Function GetScalarValue(ByVal SqlQuery As String)
         Dim Conn = GetConnection()
         Dim MyScalar = GetScalarValueWithConnection(SqlQuery, Conn)
-        Conn.Close()
+        If Conn IsNot Nothing Then Conn.Close()
         Return MyScalar
     End Function
 
@@ -141,7 +141,7 @@ Public Class ODBC
     Public Function GetDatatable(ByVal SqlQuery As String) As DataTable
         Dim Conn = GetConnection()
         Dim MyDataTable = GetDatatableWithConnection(SqlQuery, Conn)
-        Conn.Close()
+        If Conn IsNot Nothing Then Conn.Close()
         Return MyDataTable
     End Function
 End Class

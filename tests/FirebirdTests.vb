@@ -36,7 +36,7 @@ Public Class FirebirdTests
     End Function
 
     <Fact>
-    Public Sub ConstructorConnectsWithTheRightPasswordOnly()
+    Public Sub ConstructorConnectsWithTheRightPasswordOnlyAndARefusedOneGivesNoResults()
         Assert.True(Database._DBInitialized)
         Dim Builder As New FbConnectionStringBuilder(Database.ConnectionString)
         Assert.Equal(FirebirdDatabaseFixture.DatabasePath, Builder.Database)
@@ -47,6 +47,8 @@ Public Class FirebirdTests
         Dim Refused As New Firebird(New LogConfig(), FirebirdDatabaseFixture.DataSource, "127.0.0.1:" & FirebirdDatabaseFixture.DatabasePath, FirebirdDatabaseFixture.User, "wrong")
         Assert.False(Refused._DBInitialized)
         Assert.Equal("ITEMS.FDB", Refused.DatabaseName)
+        Assert.Null(Refused.GetScalarValue("SELECT 1 FROM RDB$DATABASE"))
+        Assert.Null(Refused.GetDatatable("SELECT 1 FROM RDB$DATABASE"))
     End Sub
 
     <Fact>
@@ -57,10 +59,11 @@ Public Class FirebirdTests
     End Sub
 
     <Fact>
-    Public Sub ExecuteNonQueryJoinsTheCallersTransaction()
+    Public Sub ExecuteNonQueryAndGetDatatableJoinTheCallersTransaction()
         Using Connection = Database.GetConnection()
             Dim Transaction = Connection.BeginTransaction()
             Assert.True(Database.ExecuteNonQuery("INSERT INTO ITEMS VALUES (2, 'kiwi')", Transaction))
+            Assert.Equal(1, Database.GetDatatable("SELECT * FROM ITEMS WHERE NAME = 'kiwi'", Firebird.TransactionMode.ExternalTransaction, Transaction).Rows.Count)
             Transaction.Rollback()
             Assert.Equal(0, CountOf("kiwi"))
 

@@ -33,11 +33,14 @@ Public Class ODBCTests
     End Sub
 
     <Fact>
-    Public Sub ConstructorConnectsToTheDsnAndIsBuiltForAnUnknownOne()
+    Public Sub ConstructorConnectsToTheDsnAndIsBuiltForAnUnknownOneThatGivesNoResults()
         Assert.NotNull(Database.GetConnection())
         Assert.Equal(Of Object)("DSN=Sales;UID=app;PWD=pw", Database.GetConnectionString("Sales", "app", "pw"))
         Dim Unknown As New ODBC(New LogConfig(), "NoSuchDsn", "app", "pw")
         Assert.Null(Unknown.GetConnection())
+        Assert.False(Unknown.ExecuteNonQuery("DELETE FROM ITEMS"))
+        Assert.Null(Unknown.GetScalarValue("SELECT 1"))
+        Assert.Null(Unknown.GetDatatable("SELECT 1"))
     End Sub
 
     <Fact>
