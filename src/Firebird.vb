@@ -162,6 +162,7 @@ Public Class Firebird
         ' Chosen before the Try block, so the Finally block below always has the same transaction
         ' to hand to the commit step.
         Dim myNonTransaction = MaybeGetTransaction(Connection, TransactionMode, Transaction)
+        Dim myCommitted As Boolean
 
         Try
             Dim myCommand As New FbCommand
@@ -181,11 +182,12 @@ Public Class Firebird
             Throw ex
         Finally
             ' In Finally, so the commit step runs whether or not the command threw.
-            MaybeCommitTransaction(myNonTransaction, TransactionMode)
+            myCommitted = MaybeCommitTransaction(myNonTransaction, TransactionMode)
         End Try
 
-        ' Reached only on success; failures are rethrown above.
-        Return True
+        ' Reached only when the command succeeded; failures are rethrown above. A failed commit
+        ' gives False.
+        Return myCommitted
     End Function
 
     Public Function ExecuteNonQuery(ByVal SqlCommand As String) As Boolean
@@ -232,11 +234,13 @@ Public Class Firebird
     End Function
 
     Public Function GetScalarValue(ByVal SqlQuery As String)
-        Dim Conn = GetConnection()
-        ' WithTransaction, so this read runs in its own transaction and commits it.
-        Dim myScalar = GetScalarValueWithConnection(SqlQuery, Conn, TransactionMode.WithTransaction)
-        If Not IsNothing(Conn) Then Conn.Close()
-        Return myScalar
+        ' The Using block also closes the connection when the query throws.
+        Using Conn = GetConnection()
+            ' WithTransaction, so this read runs in its own transaction and commits it.
+            Dim myScalar = GetScalarValueWithConnection(SqlQuery, Conn, TransactionMode.WithTransaction)
+            If Not IsNothing(Conn) Then Conn.Close()
+            Return myScalar
+        End Using
     End Function
 
 
@@ -278,10 +282,11 @@ Public Class Firebird
     ''' </summary>
     Public Function GetDatatable(ByVal SqlQuery As String, Optional ByVal TransactionMode As TransactionMode = TransactionMode.NoTransaction, Optional ByVal Transaction As FbTransaction = Nothing) As DataTable
         Try
-            Dim Conn = GetConnection()
-            Dim myDataTable = GetDatatableWithConnection(SqlQuery, If(Transaction IsNot Nothing AndAlso Transaction.Connection IsNot Nothing, Transaction.Connection, Conn), TransactionMode, Transaction)
-            If Not IsNothing(Conn) Then Conn.Close()
-            Return myDataTable
+            Using Conn = GetConnection()
+                Dim myDataTable = GetDatatableWithConnection(SqlQuery, If(Transaction IsNot Nothing AndAlso Transaction.Connection IsNot Nothing, Transaction.Connection, Conn), TransactionMode, Transaction)
+                If Not IsNothing(Conn) Then Conn.Close()
+                Return myDataTable
+            End Using
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Warn("Error in GetDatatable while executing command: '{0}'", SqlQuery)

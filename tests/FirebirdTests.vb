@@ -35,6 +35,14 @@ Public Class FirebirdTests
         Return Database.GetScalarValue($"SELECT COUNT(*) FROM ITEMS WHERE NAME = '{Name}'")
     End Function
 
+    ''' <summary>
+    ''' The attachments to the server once the idle pooled connections are gone.
+    ''' </summary>
+    Private Function OpenAttachments() As Long
+        FbConnection.ClearAllPools()
+        Return Database.GetScalarValue("SELECT COUNT(*) FROM MON$ATTACHMENTS")
+    End Function
+
     <Fact>
     Public Sub ConstructorConnectsWithTheRightPasswordOnlyAndARefusedOneGivesNoResults()
         Assert.True(Database._DBInitialized)
@@ -75,18 +83,23 @@ Public Class FirebirdTests
     End Sub
 
     <Fact>
-    Public Sub GetScalarValueGivesTheValue()
+    Public Sub GetScalarValueGivesTheValueAndRethrowsAnErrorAfterClosing()
         Database.ExecuteNonQuery("INSERT INTO ITEMS VALUES (7, 'plum')")
         Assert.Equal(Of Object)(7, Database.GetScalarValue("SELECT ID FROM ITEMS WHERE NAME = 'plum'"))
+        Dim Attachments = OpenAttachments()
+        Assert.ThrowsAny(Of FbException)(Function() Database.GetScalarValue("SELECT * FROM NO_SUCH_TABLE"))
+        Assert.Equal(Attachments, OpenAttachments())
     End Sub
 
     <Fact>
-    Public Sub GetDatatableGivesTheRowsAndRethrowsAnError()
+    Public Sub GetDatatableGivesTheRowsAndRethrowsAnErrorAfterClosing()
         Database.ExecuteNonQuery("INSERT INTO ITEMS VALUES (4, 'lime')")
         Dim Table = Database.GetDatatable("SELECT ID, NAME FROM ITEMS WHERE NAME = 'lime'")
         Assert.Equal("DDRESULT", Table.TableName)
         Assert.Equal(Of Object)(4, Table.Rows.Cast(Of DataRow).Single()("ID"))
+        Dim Attachments = OpenAttachments()
         Assert.ThrowsAny(Of FbException)(Function() Database.GetDatatable("SELECT * FROM NO_SUCH_TABLE"))
+        Assert.Equal(Attachments, OpenAttachments())
     End Sub
 
     <Fact>
