@@ -82,12 +82,14 @@ Public Class ODBC
     End Function
 
     Public Function ExecuteNonQuery(ByVal SqlCommand As String) As Boolean
-        Dim Conn = GetConnection()
-        ' The affected-row count becomes the Boolean result. 3 rows gives True; 0 rows, or Nothing
-        ' for a missing connection, gives False.
-        Dim retval = ExecuteNonQueryWithConnection(SqlCommand, Conn)
-        If Conn IsNot Nothing Then Conn.Close()
-        Return retval
+        ' The Using block also closes the connection when the command throws.
+        Using Conn = GetConnection()
+            ' The affected-row count becomes the Boolean result. 3 rows gives True; 0 rows, or Nothing
+            ' for a missing connection, gives False.
+            Dim retval = ExecuteNonQueryWithConnection(SqlCommand, Conn)
+            If Conn IsNot Nothing Then Conn.Close()
+            Return retval
+        End Using
     End Function
 
     Public Function GetScalarValueWithConnection(ByVal SqlQuery As String, ByVal Connection As OdbcConnection)
@@ -109,10 +111,11 @@ Public Class ODBC
     End Function
 
     Public Function GetScalarValue(ByVal SqlQuery As String)
-        Dim Conn = GetConnection()
-        Dim MyScalar = GetScalarValueWithConnection(SqlQuery, Conn)
-        If Conn IsNot Nothing Then Conn.Close()
-        Return MyScalar
+        Using Conn = GetConnection()
+            Dim MyScalar = GetScalarValueWithConnection(SqlQuery, Conn)
+            If Conn IsNot Nothing Then Conn.Close()
+            Return MyScalar
+        End Using
     End Function
 
     Public Function GetDatatableWithConnection(ByVal SqlQuery As String, Connection As OdbcConnection) As DataTable
@@ -139,9 +142,10 @@ Public Class ODBC
     End Function
 
     Public Function GetDatatable(ByVal SqlQuery As String) As DataTable
-        Dim Conn = GetConnection()
-        Dim MyDataTable = GetDatatableWithConnection(SqlQuery, Conn)
-        If Conn IsNot Nothing Then Conn.Close()
-        Return MyDataTable
+        Using Conn = GetConnection()
+            Dim MyDataTable = GetDatatableWithConnection(SqlQuery, Conn)
+            If Conn IsNot Nothing Then Conn.Close()
+            Return MyDataTable
+        End Using
     End Function
 End Class

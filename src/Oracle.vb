@@ -62,17 +62,19 @@ Public Class Oracle
     ''' </summary>
     Public Function GetDatatable(ByVal sqlcommand As String) As DataTable
         Try
-            Dim myOracleConnection As New OracleConnection
-            myOracleConnection.ConnectionString = CurrentOracleConnectionString
-            myOracleConnection.Open()
-            Dim myOracleCommand As OracleCommand = myOracleConnection.CreateCommand()
-            myOracleCommand.CommandText = sqlcommand
-            myOracleCommand.CommandTimeout = _Timeout
-            Dim myadapter As New OracleDataAdapter(myOracleCommand)
-            Dim mydatatable As New DataTable
-            myadapter.Fill(mydatatable)
-            myOracleConnection.Close()
-            Return mydatatable
+            ' The Using block also closes the connection when the query fails.
+            Using myOracleConnection As New OracleConnection
+                myOracleConnection.ConnectionString = CurrentOracleConnectionString
+                myOracleConnection.Open()
+                Dim myOracleCommand As OracleCommand = myOracleConnection.CreateCommand()
+                myOracleCommand.CommandText = sqlcommand
+                myOracleCommand.CommandTimeout = _Timeout
+                Dim myadapter As New OracleDataAdapter(myOracleCommand)
+                Dim mydatatable As New DataTable
+                myadapter.Fill(mydatatable)
+                myOracleConnection.Close()
+                Return mydatatable
+            End Using
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Debug("sqlcommand: " + sqlcommand)
@@ -86,19 +88,20 @@ Public Class Oracle
     ''' </summary>
     Public Function NewExecutenonQuery(ByVal executeStatement As String) As Boolean
         Try
-            Dim myOracleConnection As New OracleConnection
-            myOracleConnection.ConnectionString = CurrentOracleConnectionString
-            myOracleConnection.Open()
-            Dim executecommand As OracleCommand = myOracleConnection.CreateCommand()
+            Using myOracleConnection As New OracleConnection
+                myOracleConnection.ConnectionString = CurrentOracleConnectionString
+                myOracleConnection.Open()
+                Dim executecommand As OracleCommand = myOracleConnection.CreateCommand()
 
-            executecommand.CommandText = executeStatement
-            executecommand.CommandTimeout = _Timeout
+                executecommand.CommandText = executeStatement
+                executecommand.CommandTimeout = _Timeout
 
-            executecommand.ExecuteNonQuery()
+                executecommand.ExecuteNonQuery()
 
-            executecommand.Dispose()
-            myOracleConnection.Close()
-            Return True
+                executecommand.Dispose()
+                myOracleConnection.Close()
+                Return True
+            End Using
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Debug("executeStatement: " + executeStatement)
@@ -112,19 +115,20 @@ Public Class Oracle
     Public Function NewExecuteScalar(ByVal executeStatement As String)
         Try
             Dim returnScalar As Object
-            Dim myOracleConnection As New OracleConnection
-            myOracleConnection.ConnectionString = CurrentOracleConnectionString
-            myOracleConnection.Open()
-            Dim executecommand As OracleCommand = myOracleConnection.CreateCommand()
+            Using myOracleConnection As New OracleConnection
+                myOracleConnection.ConnectionString = CurrentOracleConnectionString
+                myOracleConnection.Open()
+                Dim executecommand As OracleCommand = myOracleConnection.CreateCommand()
 
-            executecommand.CommandText = executeStatement
-            executecommand.CommandTimeout = _Timeout
+                executecommand.CommandText = executeStatement
+                executecommand.CommandTimeout = _Timeout
 
-            returnScalar = executecommand.ExecuteScalar()
+                returnScalar = executecommand.ExecuteScalar()
 
-            executecommand.Dispose()
-            myOracleConnection.Close()
-            Return returnScalar
+                executecommand.Dispose()
+                myOracleConnection.Close()
+                Return returnScalar
+            End Using
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Debug("executeStatement: " + executeStatement)
