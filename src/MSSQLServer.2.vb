@@ -313,15 +313,14 @@ Implements IDatabase
                                                             .CommandTimeout = Timeout})
             _Logger.Debug("GetDatatableWithConnectionObject: Running Query [{0}]", SqlCommand)
             dadr.Fill(dres)
+            ' A failed commit is only logged, because the Boolean result is discarded.
+            MaybeCommitTransaction(TxnToUse, TransactionMode)
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Warn("GetDatatableWithConnectionObject: Error in GetDatatableWithConnection while executing command: [{0}]", SqlCommand)
+            ' Disposing rolls an internal transaction back instead of committing it.
+            If TransactionMode = MSSQLServer.TransactionMode.WithTransaction Then TxnToUse.Dispose()
             Throw ex
-        Finally
-            ' Commit runs in Finally, so with WithTransaction it is attempted even after Fill
-            ' failed; no rollback is issued here. A failed commit is only logged, because the
-            ' Boolean result is discarded.
-            MaybeCommitTransaction(TxnToUse, TransactionMode)
         End Try
         Return dres
     End Function
@@ -368,21 +367,23 @@ Implements IDatabase
                 cmd.Transaction = TxnToUse
                 cmd.ExecuteNonQuery()
             End Using
-            Return True
+            ' A failed commit gives False.
+            Return MaybeCommitTransaction(TxnToUse, TransactionMode)
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Warn("ExecuteNonQueryWithConnectionObject: Error in ExecuteNonQueryWithConnectionObject while executing command: [{0}]-[{1}]", SqlCommand, MaskConnectionString(SqlConnection.ConnectionString))
+            ' Disposing rolls an internal transaction back, so a failed batch keeps none of its
+            ' changes.
+            If TransactionMode = MSSQLServer.TransactionMode.WithTransaction Then TxnToUse.Dispose()
             Return False
-        Finally
-            MaybeCommitTransaction(TxnToUse, TransactionMode)
         End Try
     End Function
 
     'SQL Scalar
     Public Function GetScalarValue(ByVal SQLQuery As String) As Object
         Using OpenConnection As SqlConnection = GetSQLConnection()
-            ' This overload uses TIMEOUT_DEFAULT, not the timeout given to the constructor.
-            Return GetScalarValueWithConnectionObject(SQLQuery, OpenConnection, MSSQLServer.TransactionMode.WithTransaction, Nothing, TIMEOUT_DEFAULT)
+            ' This overload uses the timeout given to the constructor.
+            Return GetScalarValueWithConnectionObject(SQLQuery, OpenConnection, MSSQLServer.TransactionMode.WithTransaction, Nothing, _Timeout)
         End Using
     End Function
     Public Function GetScalarValue(ByVal SQLCommand As String, Timeout As Integer) As Object
@@ -422,11 +423,12 @@ Implements IDatabase
                 ' cannot tell "no rows" from "failed".
                 Result = Cmd.ExecuteScalar()
             End Using
+            MaybeCommitTransaction(TxnToUse, TransactionMode)
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Warn("GetDatatableWithConnectionObject: Error in GetDatatableWithConnection while executing command: [{0}]", SqlCommand)
-        Finally
-            MaybeCommitTransaction(TxnToUse, TransactionMode)
+            ' Disposing rolls an internal transaction back instead of committing it.
+            If TransactionMode = MSSQLServer.TransactionMode.WithTransaction Then TxnToUse.Dispose()
         End Try
 
         Return Result
@@ -436,7 +438,7 @@ Implements IDatabase
             ' This opens and closes a separate test connection before the real one is opened
             ' below.
             If Not TestCanConnect() Then Return Nothing
-            _Logger.Debug("GetScalarValue: Running Query [{0}]", SQLCommand)
+            _Logger.Debug("GetScalarValue: Running Query [{0}]", SQLCommand.CommandText)
             ' Text containing a space is run as SQL, and anything else is run as a stored
             ' procedure name. For example, "SELECT 1" runs as text and "usp_GetId" runs as a
             ' procedure.
@@ -459,7 +461,7 @@ Implements IDatabase
             End Using
         Catch ex As Exception
             _Logger.Error(ex)
-            _Logger.Warn(String.Format("GetScalarValue failed SQLCommand [{0}]", SQLCommand))
+            _Logger.Warn(String.Format("GetScalarValue failed SQLCommand [{0}]", SQLCommand.CommandText))
             Return Nothing
         End Try
     End Function
@@ -477,13 +479,13 @@ Implements IDatabase
             ' The command is passed as the async state, so the callback can call
             ' EndExecuteNonQuery on the same command.
             Dim callback As New AsyncCallback(AddressOf NewExecuteNonQueryAsync_Callback)
-            Using conn As SqlConnection = GetSQLConnection()
-                Using cmd As SqlCommand = conn.CreateCommand()
-                    cmd.CommandText = SqlCommand
-                    cmd.CommandTimeout = commandtimeout
-                    cmd.BeginExecuteNonQuery(callback, cmd)
-                End Using
-            End Using
+            ' The connection and the command stay open while the command runs; the callback
+            ' disposes them.
+            Dim conn As SqlConnection = GetSQLConnection()
+            Dim cmd As SqlCommand = conn.CreateCommand()
+            cmd.CommandText = SqlCommand
+            cmd.CommandTimeout = commandtimeout
+            cmd.BeginExecuteNonQuery(callback, cmd)
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Warn(String.Format("NewExecuteNonQueryAsync failed SQLCommand [{0}]", SqlCommand))
@@ -492,8 +494,17 @@ Implements IDatabase
 
     Private Sub NewExecuteNonQueryAsync_Callback(result As IAsyncResult)
         Dim Cmd = DirectCast(result.AsyncState, SqlCommand)
-        ' Call EndExecuteNonQuery to conclude the asynchronous operation.
-        Dim rowsAffected As Integer = Cmd.EndExecuteNonQuery(result)
-        _Logger.Info("Finished executing Async database operation: {0}", Cmd.CommandText)
+        ' Call EndExecuteNonQuery to conclude the asynchronous operation. An error of the command
+        ' is raised there and logged.
+        Try
+            Dim rowsAffected As Integer = Cmd.EndExecuteNonQuery(result)
+            _Logger.Info("Finished executing Async database operation: {0}", Cmd.CommandText)
+        Catch ex As Exception
+            _Logger.Error(ex)
+            _Logger.Warn(String.Format("NewExecuteNonQueryAsync failed SQLCommand [{0}]", Cmd.CommandText))
+        Finally
+            Cmd.Connection.Dispose()
+            Cmd.Dispose()
+        End Try
     End Sub
 End Class

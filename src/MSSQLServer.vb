@@ -84,7 +84,7 @@ Public Class MSSQLServer
 
         _Timeout = Timeout
 
-        ' The parts are combined by GetConnectionString. TestCanConnect then runs the Password
+        ' The parts are combined by GetConnectionString. Every connection then runs the Password
         ' through DecryptConnectionString before opening.
         CurrentSQLConnectionString = GetConnectionString(Server, Database, UserId, Password)
 
@@ -354,8 +354,9 @@ Public Class MSSQLServer
         Try
             ' The returned connection is open and belongs to the caller, who has to dispose
             ' it. On any error this returns Nothing. The *WithConnectionObject methods then
-            ' throw ArgumentNullException from MaybeGetTransaction.
-            tempSqlConnection = New SqlConnection(ConnectionString)
+            ' throw ArgumentNullException from MaybeGetTransaction. The password is decrypted
+            ' first, as in TestCanConnect.
+            tempSqlConnection = New SqlConnection(DecryptConnectionString(ConnectionString))
             tempSqlConnection = OpenSQLConnection(tempSqlConnection)
 
             Dim ConnectionDescription = MaskConnectionString(ConnectionString)
@@ -483,17 +484,17 @@ Public Class MSSQLServer
 
             _Logger.Debug("GetDatatableWithConnectionObject: Running Query [{0}]", SqlCommand)
             SqlDataAdapter.Fill(Result)
+            ' A commit error is logged by MaybeCommitTransaction and its Boolean result is not
+            ' used here.
+            MaybeCommitTransaction(SQLTransaction, TransactionMode)
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Warn("GetDatatableWithConnectionObject: Error in GetDatatableWithConnection while executing command: [{0}]", SqlCommand)
+            ' Disposing rolls an internal transaction back instead of committing it.
+            If TransactionMode = TransactionMode.WithTransaction Then SQLTransaction.Dispose()
             ' Unlike the NonQuery and Scalar variants, query errors are passed on to the
             ' caller after logging.
             Throw ex
-        Finally
-            ' This runs in Finally, so an internal transaction is committed whether Fill
-            ' succeeded or threw. A commit error is logged by MaybeCommitTransaction and its
-            ' Boolean result is not used here.
-            MaybeCommitTransaction(SQLTransaction, TransactionMode)
         End Try
 
         Return Result
@@ -575,14 +576,16 @@ Public Class MSSQLServer
                 newcmd.ExecuteNonQuery()
             End Using
 
-            Return True
+            ' A failed commit gives False.
+            Return MaybeCommitTransaction(SQLTransaction, TransactionMode)
         Catch ex As Exception
             _Logger.Error(ex)
             ' The connection string is masked so the password stays out of the log.
             _Logger.Warn("ExecuteNonQueryWithConnectionObject: Error in ExecuteNonQueryWithConnectionObject while executing command: [{0}]-[{1}]", SqlCommand, MaskConnectionString(SqlConnection.ConnectionString))
+            ' Disposing rolls an internal transaction back, so a failed batch keeps none of its
+            ' changes.
+            If TransactionMode = TransactionMode.WithTransaction Then SQLTransaction.Dispose()
             Return False
-        Finally
-            MaybeCommitTransaction(SQLTransaction, TransactionMode)
         End Try
     End Function
 
@@ -594,8 +597,8 @@ Public Class MSSQLServer
     <DebuggerStepThrough()>
     Public Function GetScalarValue(SQLQuery As String) As Object Implements IDatabase.GetScalarValue
         Using conn = GetSQLConnection()
-            ' This uses TIMEOUT_DEFAULT, not the timeout given to the constructor.
-            Return GetScalarValueWithConnectionObject(SQLQuery, conn, TransactionMode.WithTransaction, Nothing, TIMEOUT_DEFAULT)
+            ' This uses the timeout given to the constructor.
+            Return GetScalarValueWithConnectionObject(SQLQuery, conn, TransactionMode.WithTransaction, Nothing, _Timeout)
         End Using
     End Function
 
@@ -671,11 +674,12 @@ Public Class MSSQLServer
                 ' does not tell a failure from an empty result.
                 Result = newcmd.ExecuteScalar()
             End Using
+            MaybeCommitTransaction(SQLTransaction, TransactionMode)
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Warn("GetDatatableWithConnectionObject: Error in GetDatatableWithConnection while executing command: [{0}]", SqlCommand)
-        Finally
-            MaybeCommitTransaction(SQLTransaction, TransactionMode)
+            ' Disposing rolls an internal transaction back instead of committing it.
+            If TransactionMode = TransactionMode.WithTransaction Then SQLTransaction.Dispose()
         End Try
 
         Return Result
@@ -697,7 +701,7 @@ Public Class MSSQLServer
             ' gives Nothing before the command is touched.
             If TestCanConnect() = False Then Return Nothing
 
-            _Logger.Debug("GetScalarValue: Running Query [{0}]", SQLCommand)
+            _Logger.Debug("GetScalarValue: Running Query [{0}]", SQLCommand.CommandText)
 
             ' This guesses the command type from a single space. "dbo.GetNextId" runs as a
             ' stored procedure, while "SELECT 1" runs as text.
@@ -725,7 +729,7 @@ Public Class MSSQLServer
             End Using
         Catch ex As Exception
             _Logger.Error(ex)
-            _Logger.Warn($"GetScalarValue failed SQLCommand [{SQLCommand}]")
+            _Logger.Warn($"GetScalarValue failed SQLCommand [{SQLCommand.CommandText}]")
             Return Nothing
         End Try
     End Function
@@ -751,13 +755,13 @@ Public Class MSSQLServer
         _Logger.Debug("NewExecuteNonQueryAsync: Running Query [{0}]", SqlCommand)
         Try
             Dim mycallback As New AsyncCallback(AddressOf NewExecuteNonQueryAsync_Callback)
-            Using conn = GetSQLConnection()
-                Using newcmd As SqlCommand = conn.CreateCommand()
-                    newcmd.CommandText = SqlCommand
-                    newcmd.CommandTimeout = commandtimeout
-                    newcmd.BeginExecuteNonQuery(mycallback, newcmd)
-                End Using
-            End Using
+            ' The connection and the command stay open while the command runs; the callback
+            ' disposes them.
+            Dim conn = GetSQLConnection()
+            Dim newcmd As SqlCommand = conn.CreateCommand()
+            newcmd.CommandText = SqlCommand
+            newcmd.CommandTimeout = commandtimeout
+            newcmd.BeginExecuteNonQuery(mycallback, newcmd)
         Catch ex As Exception
             _Logger.Error(ex)
             _Logger.Warn($"NewExecuteNonQueryAsync failed SQLCommand [{SqlCommand}]")
@@ -774,11 +778,18 @@ Public Class MSSQLServer
     Private Sub NewExecuteNonQueryAsync_Callback(result As IAsyncResult)
         Dim command As SqlCommand = CType(result.AsyncState, SqlCommand)
         ' EndExecuteNonQuery completes the operation started by BeginExecuteNonQuery. Any
-        ' error of the command is raised here, on the callback thread, and nothing in this
-        ' method catches it.
-        Dim rowCount As Integer = command.EndExecuteNonQuery(result)
+        ' error of the command is raised here, on the callback thread, and logged.
+        Try
+            Dim rowCount As Integer = command.EndExecuteNonQuery(result)
 
-        _Logger.Info("Finished executing Async database operation: {0}", command.CommandText)
+            _Logger.Info("Finished executing Async database operation: {0}", command.CommandText)
+        Catch ex As Exception
+            _Logger.Error(ex)
+            _Logger.Warn($"NewExecuteNonQueryAsync failed SQLCommand [{command.CommandText}]")
+        Finally
+            command.Connection.Dispose()
+            command.Dispose()
+        End Try
     End Sub
 
     ''' <summary>

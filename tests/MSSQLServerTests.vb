@@ -1,6 +1,9 @@
 Imports System.Data.SqlClient
 Imports System.IO
 
+' A test reads the log, which every New LogConfig() in another class would set up afresh.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' MSSQLServer's jobs through the SQL Server stand-in (stubs/SqlServer), which run-tests.sh starts on
 ''' 127.0.0.1,14330 in front of PostgreSQL.
@@ -22,10 +25,15 @@ Public Class MSSQLServerTests
     End Function
 
     <Fact>
-    Public Sub ConstructorsConnectWithTheRightPasswordOnly()
+    Public Sub ConstructorsConnectWithTheRightPasswordOnlyAlsoWhenItIsEncrypted()
         Assert.True(Database.DBInitialized)
         Assert.True(New MSSQLServer(New LogConfig(), Server, "selvirex", "selvirex", "selvirex").DBInitialized)
         Assert.False(New MSSQLServer(New LogConfig(), Server, "selvirex", "selvirex", "wrong").DBInitialized)
+
+        Dim Encrypted As New MSSQLServer(New LogConfig(), MSSQLServer.EncryptConnectionString(ConnectionString))
+        Assert.True(Encrypted.DBInitialized)
+        Assert.True(Encrypted.ExecuteNonQuery("INSERT INTO ITEMS VALUES (1, 'secret', 1)"))
+        Assert.Equal(1L, Encrypted.GetScalarValue("SELECT COUNT(*) FROM ITEMS WHERE NAME = 'secret'"))
     End Sub
 
     <Fact>
@@ -104,12 +112,16 @@ Public Class MSSQLServerTests
     End Function
 
     <Fact>
-    Public Sub NewExecuteNonQueryAsyncRunsTheCommand()
+    Public Sub NewExecuteNonQueryAsyncRunsTheCommandToItsEnd()
+        Dim Log As New NLog.Targets.MemoryTarget("memory")
+        NLog.LogManager.Configuration.AddRuleForAllLevels(Log)
+        NLog.LogManager.ReconfigExistingLoggers()
         Database.NewExecuteNonQueryAsync("INSERT INTO ITEMS VALUES (5, 'date', 1)")
         Dim Deadline = DateTime.Now.AddSeconds(10)
-        While CountOf("date") = 0 AndAlso DateTime.Now < Deadline
+        While Not Log.Logs.ToArray().Any(Function(Line) Line.Contains("Finished executing Async database operation")) AndAlso DateTime.Now < Deadline
             Threading.Thread.Sleep(100)
         End While
+        Assert.Contains(Log.Logs.ToArray(), Function(Line) Line.Contains("Finished executing Async database operation"))
         Assert.Equal(1L, CountOf("date"))
     End Sub
 
