@@ -1,37 +1,27 @@
-Imports SelviRex.Modules.Logging
-Imports FirebirdSql.Data.FirebirdClient
-Imports NLog
-Imports SelviRex.Modules.Encryption
-Imports System.Timers
 Imports System.Data
-Imports System.Data.OleDb
 
 Public Class TableCache
-  Private Items As Dictionary(Of String, System.Data.DataTable)
+  Private Items As Dictionary(Of String, DataTable)
 
   Public Sub New()
-    Items = New Dictionary(Of String, System.Data.DataTable)
+    Items = New Dictionary(Of String, DataTable)
   End Sub
 
   Public Function [Get](SQLCommand As String)
     Dim Result = Nothing
-    Dim SQLCommand2 As String
     ' The key is the upper-cased query text, so queries differing only in letter case, even
     ' inside string literals, share one cached table. A Nothing query throws here.
-    SQLCommand2 = (SQLCommand).ToUpper
-    If Items.ContainsKey(SQLCommand2) Then
-      Result = Items(SQLCommand2)
-    Else
+    Dim CacheKey As String = SQLCommand.ToUpper
+    If Items.ContainsKey(CacheKey) Then
+      Result = Items(CacheKey)
     End If
     ' Returns Nothing when no table is cached for the query.
     Return Result
   End Function
 
-  Public Function SaveTable(SQLCommand As String, Table As DataTable)
-    Dim Result = Nothing
+  Public Sub SaveTable(SQLCommand As String, Table As DataTable)
     Items(SQLCommand.ToUpper) = Table
-    Return Result
-  End Function
+  End Sub
 
 End Class
 
