@@ -7,7 +7,7 @@ Public Class Constants
     Public Const PROVIDER_ODBC As String = "ODBC"
 
     ''' <summary>
-    ''' Same value as the Oracle constructors' optional Timeout default.
+    ''' In seconds: the default of the Oracle constructors' optional Timeout and MSSQLServer.TIMEOUT_DEFAULT.
     ''' </summary>
     Public Const DEFAULT_TIMEOUT As Integer = 120
 End Class

@@ -16,7 +16,7 @@ Implements IDatabase
     ''' connection string.
     ''' </summary>
     Public CurrentSQLConnectionString As String = ""
-    Public Const TIMEOUT_DEFAULT As Integer = 120
+    Public Const TIMEOUT_DEFAULT As Integer = Constants.DEFAULT_TIMEOUT
     Public Const TABLE_DEFAULT As String = "DDRESULT"
     ''' <summary>
     ''' Only the overloads without a Timeout argument use this value. Overloads with an optional
@@ -149,7 +149,7 @@ Implements IDatabase
                 Dim pPassword = ConRow("PASSWORD")
 
                 Select Case pProvider
-                    Case "MS-SQL"
+                    Case Constants.PROVIDER_MSSQL
                         ' The user name "WINAUTH" selects integrated security, and the stored
                         ' password is not used.
                         If pUser = "WINAUTH" Then
@@ -157,7 +157,7 @@ Implements IDatabase
                         Else
                             pConnectionString = String.Format("Server={0};Database={1};User Id={2};Password={3};", pServer, pDatabase, pUser, pPassword)
                         End If
-                    Case "ORACLE"
+                    Case Constants.PROVIDER_ORACLE
                         ' The Contains check is case-sensitive. With "without tnsnames", SERVER
                         ' becomes the host and DATENBANK the service name on fixed port 1521.
                         ' Otherwise SERVER is used as the data source alias and DATENBANK is
@@ -347,7 +347,7 @@ Implements IDatabase
     Public Async Function ExecuteNonQueryAsync(ByVal SQLCommand As String, Optional Timeout As Integer = TIMEOUT_DEFAULT) As Task(Of Boolean)
         Return Await Task.Run(Function() ExecuteNonQuery(SQLCommand, Timeout))
     End Function
-    Public Function ExecuteNonQueryWithConnection(ByVal pSQLCommand As String, ByVal ConnString As String, Optional ByVal Timeout As Integer = 120) As Boolean
+    Public Function ExecuteNonQueryWithConnection(ByVal pSQLCommand As String, ByVal ConnString As String, Optional ByVal Timeout As Integer = TIMEOUT_DEFAULT) As Boolean
         Using OpenConnection As SqlConnection = GetConnection(ConnString)
             Return ExecuteNonQueryWithConnectionObject(pSQLCommand, OpenConnection, MSSQLServer.TransactionMode.WithTransaction, Nothing, Timeout)
         End Using

@@ -44,7 +44,7 @@ Public Class MSSQLServer
     ''' This is in seconds. It is the default of the optional Timeout parameters regardless of
     ''' the timeout passed to the constructor.
     ''' </summary>
-    Public Const TIMEOUT_DEFAULT As Integer = 120
+    Public Const TIMEOUT_DEFAULT As Integer = Constants.DEFAULT_TIMEOUT
 
     ''' <summary>
     ''' Every DataTable from GetDatatableWithConnectionObject carries this table name.
@@ -233,7 +233,7 @@ Public Class MSSQLServer
                 Dim benutzername = dr.Item("USERNAME")
                 Dim passwort = dr.Item("PASSWORD")
                 Select Case PROVIDERName
-                    Case "MS-SQL"
+                    Case Constants.PROVIDER_MSSQL
                         ' WINAUTH switches to integrated security, and the stored password is
                         ' then not used.
                         If benutzername = "WINAUTH" Then
@@ -241,7 +241,7 @@ Public Class MSSQLServer
                         Else
                             connstring = $"Server={sqlserver};Database={datenbank};User Id={benutzername};Password={passwort};"
                         End If
-                    Case "ORACLE"
+                    Case Constants.PROVIDER_ORACLE
                         ' This builds a full descriptor on port 1521 with the stored database
                         ' as service name. Otherwise SERVER is used as the Data Source name
                         ' directly.

@@ -19,7 +19,7 @@ Public Class Oracle
     ''' Timeout is applied as CommandTimeout, in seconds, to every command. A failed test connection
     ''' is logged and leaves DBInitialized False instead of throwing.
     ''' </summary>
-    Public Sub New(ByVal LogConfig As LogConfig, ByVal ConnectionString As String, Optional ByVal Timeout As Integer = 120)
+    Public Sub New(ByVal LogConfig As LogConfig, ByVal ConnectionString As String, Optional ByVal Timeout As Integer = Constants.DEFAULT_TIMEOUT)
         _Timeout = Timeout
         _Logger = LogConfig.GetLogger()
         CurrentOracleConnectionString = ConnectionString
@@ -29,7 +29,7 @@ Public Class Oracle
     ''' <summary>
     ''' Builds the connection string from its parts, then tests it like the other constructor.
     ''' </summary>
-    Public Sub New(ByVal LogConfig As LogConfig, ByVal Server As String, ByVal Database As String, ByVal UserId As String, ByVal Password As String, Optional ByVal Timeout As Integer = 120)
+    Public Sub New(ByVal LogConfig As LogConfig, ByVal Server As String, ByVal Database As String, ByVal UserId As String, ByVal Password As String, Optional ByVal Timeout As Integer = Constants.DEFAULT_TIMEOUT)
         _Timeout = Timeout
         _Logger = LogConfig.GetLogger()
         CurrentOracleConnectionString = GetConnectionString(Server, Database, UserId, Password)
