@@ -72,7 +72,7 @@ Public Class Firebird
     End Function
 
     Private Function GetConnectionString(DataSource As String, Database As String, User As String, Password As String) As String
-        Dim fbstringbuilder As New FirebirdSql.Data.FirebirdClient.FbConnectionStringBuilder
+        Dim fbstringbuilder As New FbConnectionStringBuilder
         fbstringbuilder.DataSource = DataSource
         fbstringbuilder.Database = Database
         fbstringbuilder.UserID = User

@@ -58,26 +58,24 @@ Implements IDatabase
 
     Public Shared Function EncryptConnectionString(ByVal ConnectionString As String) As String
         Dim Cryptor As EncryptionLegacy = New EncryptionLegacy
-        Dim ConnectionStrBuilder As New SqlClient.SqlConnectionStringBuilder
+        Dim ConnectionStrBuilder As New SqlConnectionStringBuilder
         ConnectionStrBuilder.ConnectionString = ConnectionString
         ' Only the Password value is changed. ToString rebuilds the rest through the builder, so
         ' keywords may come back in canonical form (e.g. "Server" as "Data Source").
         ' DecryptConnectionString reverses this step.
-        Dim EnqPassword As String = Cryptor.EncryptData(ConnectionStrBuilder.Password)
-        ConnectionStrBuilder.Password = EnqPassword
+        ConnectionStrBuilder.Password = Cryptor.EncryptData(ConnectionStrBuilder.Password)
         Return ConnectionStrBuilder.ToString()
     End Function
     Public Shared Function DecryptConnectionString(ByVal ConnectionString As String) As String
         Dim Cryptor As EncryptionLegacy = New EncryptionLegacy
-        Dim ConnectionStrBuilder As New SqlClient.SqlConnectionStringBuilder
+        Dim ConnectionStrBuilder As New SqlConnectionStringBuilder
         ConnectionStrBuilder.ConnectionString = ConnectionString
-        Dim DecPassword As String = Cryptor.DecryptData(ConnectionStrBuilder.Password)
-        ConnectionStrBuilder.Password = DecPassword
+        ConnectionStrBuilder.Password = Cryptor.DecryptData(ConnectionStrBuilder.Password)
         Return ConnectionStrBuilder.ToString()
     End Function
 
     Public Function GetConnectionString(ByVal Server As String, ByVal Database As String, ByVal UserId As String, ByVal Password As String) As String
-        Dim ConStrBuilder As New SqlClient.SqlConnectionStringBuilder
+        Dim ConStrBuilder As New SqlConnectionStringBuilder
         ConStrBuilder.DataSource = Server
         ConStrBuilder.InitialCatalog = Database
         ConStrBuilder.UserID = UserId
@@ -237,8 +235,7 @@ Implements IDatabase
         Try
             Dim Connection As New SqlConnection(ConnectionString)
             Connection = OpenSQLConnection(Connection)
-            Dim MaskedConnString As String = MaskConnectionString(ConnectionString)
-            _Logger.Debug("The Following Connection is open: {0}", MaskedConnString)
+            _Logger.Debug("The Following Connection is open: {0}", MaskConnectionString(ConnectionString))
             Return Connection
         Catch ex As Exception
             _Logger.Error(ex)
@@ -257,8 +254,7 @@ Implements IDatabase
             ' Every occurrence of the password text is replaced, not just the Password value; for
             ' "Server=db;User Id=sa;Password=sa" both "sa" become "XXXXX". An empty password
             ' leaves the string unchanged.
-            Dim Masked As String = If(Con.Password = "", ConnectionString, ConnectionString.Replace(Con.Password, "XXXXX"))
-            Return Masked
+            Return If(Con.Password = "", ConnectionString, ConnectionString.Replace(Con.Password, "XXXXX"))
         Catch ex As Exception
             _Logger.Error(ex)
             Return "Invalid ConnectionString"
@@ -497,7 +493,7 @@ Implements IDatabase
         ' Call EndExecuteNonQuery to conclude the asynchronous operation. An error of the command
         ' is raised there and logged.
         Try
-            Dim rowsAffected As Integer = Cmd.EndExecuteNonQuery(result)
+            Cmd.EndExecuteNonQuery(result)
             _Logger.Info("Finished executing Async database operation: {0}", Cmd.CommandText)
         Catch ex As Exception
             _Logger.Error(ex)

@@ -144,8 +144,7 @@ Public Class MSSQLServer
         ' GetSQLConnection already returns Nothing on errors. Callers have to check for
         ' Nothing in either case.
         Try
-            Dim tempConnection = GetSQLConnection()
-            Return tempConnection
+            Return GetSQLConnection()
         Catch ex As Exception
             _Logger.Error(ex)
             Return Nothing
@@ -359,8 +358,7 @@ Public Class MSSQLServer
             tempSqlConnection = New SqlConnection(DecryptConnectionString(ConnectionString))
             tempSqlConnection = OpenSQLConnection(tempSqlConnection)
 
-            Dim ConnectionDescription = MaskConnectionString(ConnectionString)
-            _Logger.Debug("The Following Connection is open: {0}", ConnectionDescription)
+            _Logger.Debug("The Following Connection is open: {0}", MaskConnectionString(ConnectionString))
 
             Return tempSqlConnection
         Catch ex As Exception
@@ -780,7 +778,7 @@ Public Class MSSQLServer
         ' EndExecuteNonQuery completes the operation started by BeginExecuteNonQuery. Any
         ' error of the command is raised here, on the callback thread, and logged.
         Try
-            Dim rowCount As Integer = command.EndExecuteNonQuery(result)
+            command.EndExecuteNonQuery(result)
 
             _Logger.Info("Finished executing Async database operation: {0}", command.CommandText)
         Catch ex As Exception

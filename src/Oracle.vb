@@ -52,8 +52,7 @@ Public Class Oracle
     Public Shared Function GetConnectionString(ByVal Server As String, ByVal Database As String, ByVal UserId As String, ByVal Password As String) As String
         ' The port is fixed at 1521 and Database is used as SERVICE_NAME. For example, Server
         ' "db1" and Database "ORCL" give HOST=db1 and SERVICE_NAME=ORCL.
-        Dim retString As String = String.Format("Data Source=(DESCRIPTION=(ADDRESS_LIST=(ADDRESS=(PROTOCOL=TCP)(HOST={0})(PORT=1521)))(CONNECT_DATA=(SERVER=DEDICATED)(SERVICE_NAME={1})));User Id={2};Password={3};", Server, Database, UserId, Password)
-        Return retString
+        Return String.Format("Data Source=(DESCRIPTION=(ADDRESS_LIST=(ADDRESS=(PROTOCOL=TCP)(HOST={0})(PORT=1521)))(CONNECT_DATA=(SERVER=DEDICATED)(SERVICE_NAME={1})));User Id={2};Password={3};", Server, Database, UserId, Password)
     End Function
 
     ''' <summary>
