@@ -161,7 +161,7 @@ Public Class Firebird
 
         ' Chosen before the Try block, so the Finally block below always has the same transaction
         ' to hand to the commit step.
-        Dim myNonTransaction = MaybeGetTransaction(Connection, TransactionMode, Transaction)
+        Dim myTransaction = MaybeGetTransaction(Connection, TransactionMode, Transaction)
         Dim myCommitted As Boolean
 
         Try
@@ -169,8 +169,8 @@ Public Class Firebird
             myCommand.CommandText = SqlCommand
             myCommand.Connection = Connection
             ' With NoTransaction, the command's Transaction property is left unset.
-            If Not IsNothing(myNonTransaction) Then
-                myCommand.Transaction = myNonTransaction
+            If Not IsNothing(myTransaction) Then
+                myCommand.Transaction = myTransaction
             End If
 
             myCommand.ExecuteNonQuery()
@@ -182,7 +182,7 @@ Public Class Firebird
             Throw ex
         Finally
             ' In Finally, so the commit step runs whether or not the command threw.
-            myCommitted = MaybeCommitTransaction(myNonTransaction, TransactionMode)
+            myCommitted = MaybeCommitTransaction(myTransaction, TransactionMode)
         End Try
 
         ' Reached only when the command succeeded; failures are rethrown above. A failed commit
@@ -214,7 +214,7 @@ Public Class Firebird
             Return Nothing
         End If
 
-        Dim myNonTransaction = MaybeGetTransaction(Connection, TransactionMode, Transaction)
+        Dim myTransaction = MaybeGetTransaction(Connection, TransactionMode, Transaction)
 
         Dim MyScalar
         Try
@@ -222,13 +222,13 @@ Public Class Firebird
             myCommand.CommandText = SqlQuery
             myCommand.Connection = Connection
             ' Assigned even when Nothing, which is the case for NoTransaction.
-            myCommand.Transaction = myNonTransaction
+            myCommand.Transaction = myTransaction
             MyScalar = myCommand.ExecuteScalar()
         Catch ex As Exception
             _Logger.Error(ex, $"Error in ReturnScalar while executing command: [{SqlQuery}]")
             Throw ex
         Finally
-            MaybeCommitTransaction(myNonTransaction, TransactionMode)
+            MaybeCommitTransaction(myTransaction, TransactionMode)
         End Try
         Return MyScalar
     End Function
@@ -255,7 +255,7 @@ Public Class Firebird
             Return Nothing
         End If
 
-        Dim myNonTransaction = MaybeGetTransaction(Connection, TransactionMode, Transaction)
+        Dim myTransaction = MaybeGetTransaction(Connection, TransactionMode, Transaction)
 
         Dim myDataTable As New DataTable
         ' Same table name the ODBC class gives its results.
@@ -264,7 +264,7 @@ Public Class Firebird
             Dim myDataAdapter As New FbDataAdapter(New FbCommand With {
                 .CommandText = SqlQuery,
                 .Connection = Connection,
-                .Transaction = myNonTransaction
+                .Transaction = myTransaction
             })
             myDataAdapter.Fill(myDataTable)
         Catch ex As Exception
@@ -272,7 +272,7 @@ Public Class Firebird
             _Logger.Warn("Error in GetDatatableWithConnection while executing command: [{0}]", SqlQuery)
             Throw ex
         Finally
-            MaybeCommitTransaction(myNonTransaction, TransactionMode)
+            MaybeCommitTransaction(myTransaction, TransactionMode)
         End Try
         Return myDataTable
     End Function

@@ -4,7 +4,7 @@ Imports System.ComponentModel
 Imports System.Data.SqlClient
 
 Public Class MSSQLServer
-Implements IDatabase
+    Implements IDatabase
     Public Enum TransactionMode
         <Description("Use no transaction, neither internal nor external")> NoTransaction
         <Description("Use the transaction supplied in the Transaction Parameter")> ExternalTransaction
@@ -95,7 +95,7 @@ Implements IDatabase
         End Try
     End Function
 
-    Private Function MaybeGetTransaction(Byval Connection As SqlConnection, Mode As TransactionMode, Transaction As SqlTransaction) As SqlTransaction
+    Private Function MaybeGetTransaction(ByVal Connection As SqlConnection, Mode As TransactionMode, Transaction As SqlTransaction) As SqlTransaction
         If Connection Is Nothing Then Throw New ArgumentNullException("Connection")
         If Mode = TransactionMode.NoTransaction Then
             Return Nothing '   Caller does not wish to use any Transaction
@@ -111,7 +111,7 @@ Implements IDatabase
     ''' Only WithTransaction commits anything. The other modes return True because the transaction
     ''' belongs to the caller or does not exist.
     ''' </summary>
-    Private Function MaybeCommitTransaction(Byval Transaction As SqlTransaction, TransactionMode As TransactionMode) As Boolean
+    Private Function MaybeCommitTransaction(ByVal Transaction As SqlTransaction, TransactionMode As TransactionMode) As Boolean
         Select Case TransactionMode
             Case TransactionMode.NoTransaction
                 Return True
@@ -137,9 +137,9 @@ Implements IDatabase
         Try
             ' The ID is an Integer, so only digits enter the SQL text. Exactly one matching row is
             ' required, and zero or several rows give an empty string.
-            Dim objdB As DataTable = GetDatatable(String.Format("SELECT * FROM TBDD_CONNECTION WHERE GUID = {0}", pConnectionId))
-            If objdB.Rows.Count = 1 Then
-                Dim ConRow As DataRow = objdB.Rows(0)
+            Dim ConnectionTable As DataTable = GetDatatable(String.Format("SELECT * FROM TBDD_CONNECTION WHERE GUID = {0}", pConnectionId))
+            If ConnectionTable.Rows.Count = 1 Then
+                Dim ConRow As DataRow = ConnectionTable.Rows(0)
                 Dim pProvider As String = ConRow("SQL_PROVIDER").ToString.ToUpper
                 Dim pServer = ConRow("SERVER")
                 Dim pDatabase = ConRow("DATENBANK")
@@ -216,7 +216,7 @@ Implements IDatabase
             Return False
         End Try
     End Function
-    Private Function OpenSQLConnection(Byval Connection As SqlConnection) As SqlConnection
+    Private Function OpenSQLConnection(ByVal Connection As SqlConnection) As SqlConnection
         ' Only a Closed connection is opened. Any other state, including Open, is returned as is.
         If Connection.State = ConnectionState.Closed Then
             Connection.Open()
@@ -296,19 +296,19 @@ Implements IDatabase
     End Function
 
     Public Function GetDatatableWithConnectionObject(ByVal SqlCommand As String, ByVal SqlConnection As SqlConnection,
-                                       Optional ByVal TransactionMode As TransactionMode = MSSQLServer.TransactionMode.WithTransaction, Optional Transaction As SQLTransaction = Nothing, Optional ByVal Timeout As Integer = TIMEOUT_DEFAULT) As DataTable
+                                       Optional ByVal TransactionMode As TransactionMode = MSSQLServer.TransactionMode.WithTransaction, Optional Transaction As SqlTransaction = Nothing, Optional ByVal Timeout As Integer = TIMEOUT_DEFAULT) As DataTable
         ' The transaction is obtained before the Try, so a Nothing connection throws
         ' ArgumentNullException to the caller instead of reaching the logging in Catch.
-        Dim TxnToUse As SQLTransaction = MaybeGetTransaction(SqlConnection, TransactionMode, Transaction)
+        Dim TxnToUse As SqlTransaction = MaybeGetTransaction(SqlConnection, TransactionMode, Transaction)
         ' The result table is always named TABLE_DEFAULT, even when the query returns no rows.
-        Dim dres As DataTable = New DataTable With {.TableName = TABLE_DEFAULT}
+        Dim Result As DataTable = New DataTable With {.TableName = TABLE_DEFAULT}
         Try
-            Dim dadr As SqlDataAdapter = New SqlDataAdapter(New SqlCommand With {.CommandText = SqlCommand,
+            Dim Adapter As SqlDataAdapter = New SqlDataAdapter(New SqlCommand With {.CommandText = SqlCommand,
                                                             .Connection = SqlConnection,
                                                             .Transaction = TxnToUse,
                                                             .CommandTimeout = Timeout})
             _Logger.Debug("GetDatatableWithConnectionObject: Running Query [{0}]", SqlCommand)
-            dadr.Fill(dres)
+            Adapter.Fill(Result)
             ' A failed commit is only logged, because the Boolean result is discarded.
             MaybeCommitTransaction(TxnToUse, TransactionMode)
         Catch ex As Exception
@@ -318,7 +318,7 @@ Implements IDatabase
             If TransactionMode = MSSQLServer.TransactionMode.WithTransaction Then TxnToUse.Dispose()
             Throw ex
         End Try
-        Return dres
+        Return Result
     End Function
 
     'SQL Action
@@ -333,7 +333,7 @@ Implements IDatabase
         End Using
     End Function
 
-    Public Function ExecuteNonQuery(ByVal SQLCommand As String, Transaction As SQLTransaction, Optional Timeout As Integer = TIMEOUT_DEFAULT) As Boolean
+    Public Function ExecuteNonQuery(ByVal SQLCommand As String, Transaction As SqlTransaction, Optional Timeout As Integer = TIMEOUT_DEFAULT) As Boolean
         Using OpenConnection As SqlConnection = GetSQLConnection()
             ' Transaction must not be Nothing, because its Connection is read before the call. The
             ' command always runs on that connection.
@@ -351,13 +351,13 @@ Implements IDatabase
 
     Public Function ExecuteNonQueryWithConnectionObject(ByVal SqlCommand As String, ByVal SqlConnection As SqlConnection,
                                                         Optional ByVal TransactionMode As TransactionMode = MSSQLServer.TransactionMode.WithTransaction,
-                                                        Optional ByVal Transaction As SQLTransaction = Nothing,
+                                                        Optional ByVal Transaction As SqlTransaction = Nothing,
                                                         Optional ByVal Timeout As Integer = TIMEOUT_DEFAULT) As Boolean
         ' A Nothing connection throws here, outside the Try, so the caller gets an exception
         ' rather than False.
-        Dim TxnToUse As SQLTransaction = MaybeGetTransaction(SqlConnection, TransactionMode, Transaction)
+        Dim TxnToUse As SqlTransaction = MaybeGetTransaction(SqlConnection, TransactionMode, Transaction)
         Try
-            Using cmd As SqlCommand = SQLConnection.CreateCommand()
+            Using cmd As SqlCommand = SqlConnection.CreateCommand()
                 cmd.CommandText = SqlCommand
                 cmd.CommandTimeout = Timeout
                 cmd.Transaction = TxnToUse
@@ -388,7 +388,7 @@ Implements IDatabase
         End Using
     End Function
 
-    Public Function GetScalarValue(ByVal SQLCommand As String, Transaction As SQLTransaction, Optional Timeout As Integer = TIMEOUT_DEFAULT) As Object
+    Public Function GetScalarValue(ByVal SQLCommand As String, Transaction As SqlTransaction, Optional Timeout As Integer = TIMEOUT_DEFAULT) As Object
         Using OpenConnection As SqlConnection = GetSQLConnection()
             Return GetScalarValueWithConnectionObject(SQLCommand, If(Transaction IsNot Nothing AndAlso Transaction.Connection IsNot Nothing, Transaction.Connection, OpenConnection), MSSQLServer.TransactionMode.ExternalTransaction, Transaction, Timeout)
         End Using
@@ -405,12 +405,12 @@ Implements IDatabase
 
     Public Function GetScalarValueWithConnectionObject(ByVal SqlCommand As String, ByVal SqlConnection As SqlConnection,
                                                        Optional ByVal TransactionMode As TransactionMode = MSSQLServer.TransactionMode.WithTransaction,
-                                                       Optional ByVal Transaction As SQLTransaction = Nothing, Optional ByVal Timeout As Integer = TIMEOUT_DEFAULT) As Object
+                                                       Optional ByVal Transaction As SqlTransaction = Nothing, Optional ByVal Timeout As Integer = TIMEOUT_DEFAULT) As Object
 
-        Dim TxnToUse As SQLTransaction = MaybeGetTransaction(SqlConnection, TransactionMode, Transaction)
+        Dim TxnToUse As SqlTransaction = MaybeGetTransaction(SqlConnection, TransactionMode, Transaction)
         Dim Result As Object = Nothing
         Try
-            Using Cmd As SqlCommand = SQLConnection.CreateCommand()
+            Using Cmd As SqlCommand = SqlConnection.CreateCommand()
                 Cmd.CommandText = SqlCommand
                 Cmd.CommandTimeout = Timeout
                 Cmd.Transaction = TxnToUse

@@ -226,12 +226,12 @@ Public Class MSSQLServer
                 Dim dr As DataRow = connStringTable.Rows(0)
                 ' Upper-casing lets "ms-sql" and "MS-SQL" match the same case. Any provider
                 ' not listed leaves the result empty.
-                Dim PROVIDERName As String = dr.Item("SQL_PROVIDER").ToString().ToUpper()
+                Dim providerName As String = dr.Item("SQL_PROVIDER").ToString().ToUpper()
                 Dim sqlserver = dr.Item("SERVER")
                 Dim datenbank = dr.Item("DATENBANK")
                 Dim benutzername = dr.Item("USERNAME")
                 Dim passwort = dr.Item("PASSWORD")
-                Select Case PROVIDERName
+                Select Case providerName
                     Case Constants.PROVIDER_MSSQL
                         ' WINAUTH switches to integrated security, and the stored password is
                         ' then not used.
@@ -250,7 +250,7 @@ Public Class MSSQLServer
                             connstring = $"Data Source={sqlserver};Persist Security Info=True;User Id={benutzername};Password={passwort};Unicode=True"
                         End If
                     Case Else
-                        _Logger.Warn("Provider {0} nicht unterstützt!", PROVIDERName)
+                        _Logger.Warn("Provider {0} nicht unterstützt!", providerName)
                 End Select
             Else
                 _Logger.Info("No entry for Connection-ID: " + pConnectionId.ToString())
