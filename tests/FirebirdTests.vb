@@ -20,7 +20,7 @@ Public Class FirebirdDatabaseFixture
 End Class
 
 ''' <summary>
-''' Firebird's jobs on a real Firebird 3 server. Each test works on rows of its own names.
+''' Firebird's calls on a real Firebird 3 server. Each test works on rows of its own names.
 ''' </summary>
 Public Class FirebirdTests
     Implements IClassFixture(Of FirebirdDatabaseFixture)

@@ -5,7 +5,7 @@ Imports System.IO
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' MSSQLServer's jobs through the SQL Server stand-in (stubs/SqlServer), which run-tests.sh starts on
+''' MSSQLServer's calls through the SQL Server stand-in (stubs/SqlServer), which run-tests.sh starts on
 ''' 127.0.0.1,14330 in front of PostgreSQL.
 ''' </summary>
 Public Class MSSQLServerTests

@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' Jobs that need no server: connection strings, the password cipher, closed ports and the table cache.
+''' Calls that need no server: connection strings, the password cipher, closed ports and the table cache.
 ''' </summary>
 Public Class NoServerTests
     ' Port 1 on loopback is closed, so every connection there is refused at once.

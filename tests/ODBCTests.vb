@@ -21,7 +21,7 @@ Public Class OdbcDataSourceFixture
 End Class
 
 ''' <summary>
-''' ODBC's jobs through unixODBC and the SQLite3 driver. Each test works on rows of its own names.
+''' ODBC's calls through unixODBC and the SQLite3 driver. Each test works on rows of its own names.
 ''' </summary>
 Public Class ODBCTests
     Implements IClassFixture(Of OdbcDataSourceFixture)
