@@ -10,15 +10,20 @@ for package in postgresql firebird3.0-server unixodbc libsqliteodbc; do
 done
 if [ -n "$missing" ]; then apt-get update -qq && apt-get install -y -qq $missing >/dev/null; fi
 
-# PostgreSQL, with the role and database the tests log in with
-pgversion=$(ls /usr/lib/postgresql | sort -n | tail -1)
-pg_conftool "$pgversion" main set listen_addresses localhost
-if ! (echo > /dev/tcp/127.0.0.1/5432) 2>/dev/null; then
-  # a server that was killed leaves its pid file behind
-  rm -f "/var/lib/postgresql/$pgversion/main/postmaster.pid"
-  pg_ctlcluster "$pgversion" main start
+# PostgreSQL: a cluster of the tests' own on port 15432, apart from any server the machine runs
+pgbin=/usr/lib/postgresql/$(ls /usr/lib/postgresql | sort -n | tail -1)/bin
+pgdata=/tmp/selvirex-postgresql
+if [ ! -f "$pgdata/PG_VERSION" ]; then
+  mkdir -p "$pgdata" && chown postgres:postgres "$pgdata"
+  su postgres -c "$pgbin/initdb -D $pgdata -U postgres --auth-local=trust --auth-host=scram-sha-256" >/dev/null
+  printf "listen_addresses = '127.0.0.1'\nport = 15432\nunix_socket_directories = '%s'\n" "$pgdata" >> "$pgdata/postgresql.conf"
 fi
-psql_admin() { su postgres -c "psql -v ON_ERROR_STOP=1 -qtAc \"$1\""; }
+if ! (echo > /dev/tcp/127.0.0.1/15432) 2>/dev/null; then
+  # a server that was killed leaves its pid file behind
+  rm -f "$pgdata/postmaster.pid"
+  su postgres -c "$pgbin/pg_ctl start -w -D $pgdata -l $pgdata/server.log" >/dev/null
+fi
+psql_admin() { su postgres -c "psql -h $pgdata -p 15432 -v ON_ERROR_STOP=1 -qtAc \"$1\""; }
 [ "$(psql_admin "SELECT 1 FROM pg_roles WHERE rolname = 'selvirex'")" = 1 ] || psql_admin "CREATE ROLE selvirex LOGIN PASSWORD 'selvirex'"
 for database in selvirex selvirex_other; do
   [ "$(psql_admin "SELECT 1 FROM pg_database WHERE datname = '$database'")" = 1 ] || psql_admin "CREATE DATABASE $database OWNER selvirex"
