@@ -19,8 +19,8 @@ if [ ! -f "$pgdata/PG_VERSION" ]; then
   printf "listen_addresses = '127.0.0.1'\nport = 15432\nunix_socket_directories = '%s'\n" "$pgdata" >> "$pgdata/postgresql.conf"
 fi
 if ! (echo > /dev/tcp/127.0.0.1/15432) 2>/dev/null; then
-  # a server that was killed leaves its pid file behind
-  rm -f "$pgdata/postmaster.pid"
+  # a server that was killed leaves its pid and socket lock files behind
+  rm -f "$pgdata/postmaster.pid" "$pgdata"/.s.PGSQL.*
   su postgres -c "$pgbin/pg_ctl start -w -D $pgdata -l $pgdata/server.log" >/dev/null
 fi
 psql_admin() { su postgres -c "psql -h $pgdata -p 15432 -v ON_ERROR_STOP=1 -qtAc \"$1\""; }
